@@ -68,9 +68,7 @@ Public Class EMPShockwave
                                         targetPed.ForceRagdoll(800, True)
                                     Catch
                                     End Try
-                                Else
                                 End If
-                            Else
                             End If
                         End If
                     Next
@@ -90,9 +88,7 @@ Public Class EMPShockwave
                                         targetPed.Die()
                                     Catch
                                     End Try
-                                Else
                                 End If
-                            Else
                             End If
                         End If
 
@@ -114,9 +110,7 @@ Public Class EMPShockwave
                                     veh.isOnFire = True
                                 Catch
                                 End Try
-                            Else
                             End If
-                        Else
                         End If
                     Next
                     ' This loops over every object in the world and then filters by distance. Its
@@ -170,7 +164,6 @@ Public Class EMPShockwave
         If showModInfo = True Then
             Wait(15000)
             showModInfo = False
-        Else
         End If
 
     End Sub
