@@ -231,7 +231,7 @@ Public Class EMPShockwave
         End If
     End Sub
 
-    Private Sub msg(ByVal sMsg As [String], ByVal time As Integer)
-        Native.Function.Call("PRINT_STRING_WITH_LITERAL_STRING_NOW", New Native.Parameter() {"STRING", sMsg, time, 1})
+    Private Sub msg(ByVal sMsg As String, ByVal time As Integer)
+        Native.Function.Call("PRINT_STRING_WITH_LITERAL_STRING_NOW", "STRING", sMsg, time, 1)
     End Sub
 End Class
